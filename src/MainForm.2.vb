@@ -7,7 +7,6 @@ Partial Public Class MainForm
     ''' closes.
     ''' </summary>
     Private Sub StartTS3()
-        strLoginURL = "https://my.ts3card.com/webapp/ToTP01020101Action.do?command=doInit&UNIQUEID=80691"
         thrDownload = New Thread(New ThreadStart(AddressOf DownloadThread_TS3))
         thrDownload.IsBackground = True
         thrDownload.Start()

@@ -54,12 +54,12 @@ Public Class MainForm
                     strPassword = txtTS3Password.Text
                     strSaveDirectory = txtTS3SaveDirectory.Text
                     StartTS3()
-                Case "No2"
+                Case "その2"
                     strUsername = txtTS3UserName.Text
                     strPassword = txtTS3Password.Text
                     strSaveDirectory = txtTS3SaveDirectory.Text
                     StartTS3()
-                Case "No3"
+                Case "その3"
                     strUsername = txtTS3UserName.Text
                     strPassword = txtTS3Password.Text
                     strSaveDirectory = txtTS3SaveDirectory.Text
@@ -93,6 +93,13 @@ Public Class MainForm
         txtTS3UserName.Text = reg.GetValue("UserNameTS3", "")
         txtTS3Password.Text = reg.GetValue("PasswordTS3", "")
         txtTS3SaveDirectory.Text = reg.GetValue("SaveDirectoryTS3", "C:\")
+        txtNo2Username.Text = reg.GetValue("UserNameNo2", "")
+        txtNo2Password.Text = reg.GetValue("PasswordNo2", "")
+        txtNo2SaveDirectory.Text = reg.GetValue("SaveDirectoryNo2", "C:\")
+        txtNo3Username.Text = reg.GetValue("UserNameNo3", "")
+        txtNo3Password.Text = reg.GetValue("PasswordNo3", "")
+        txtNo3SaveDirectory.Text = reg.GetValue("SaveDirectoryNo3", "C:\")
+        strLoginURL = reg.GetValue("LoginURLTS3", "https://my.ts3card.com/webapp/ToTP01020101Action.do?command=doInit&UNIQUEID=80691")
 
     End Sub
 
