@@ -57,8 +57,10 @@ Partial Public Class MainForm
                                       String.Format("【状態】ログイン完了"))
                     Thread.Sleep(1000)
                     blnFinalPage = False
-                    ' Rows are stored from index 0 for every run.
+                    ' Rows are stored from index 0 for every run, and the rows of an earlier run
+                    ' are cleared.
                     intContentIndex = 0
+                    Array.Clear(strInvoiceContent, 0, strInvoiceContent.Length)
 
                     intPageState = cintPageGetOnePage
                 ' PageGetOnePage clears blnFinalPage only when it clicks "次ページへ". In that case the
@@ -110,14 +112,14 @@ Partial Public Class MainForm
         Dim blnLoginIDFound As Boolean = False
         ' The login fields are found by NAME inside "ph1" and "ph2". If either is missing, the
         ' login stops with a log entry and the state machine still moves on.
-        For Each element As HtmlElement In WebBrowser.Document.GetElementById("ph1").All
+        For Each element As HtmlElement In AllInElement("ph1")
             If element.TagName = "INPUT" And element.GetAttribute("NAME") = "vo.loginId" Then
                 element.InnerText = strUsername
                 blnLoginIDFound = True
             End If
         Next
         Dim blnPasswordIDFound As Boolean = False
-        For Each element As HtmlElement In WebBrowser.Document.GetElementById("ph2").All
+        For Each element As HtmlElement In AllInElement("ph2")
             If element.TagName = "INPUT" And element.GetAttribute("NAME") = "vo.password" Then
                 element.InnerText = strPassword
                 blnPasswordIDFound = True
@@ -127,7 +129,7 @@ Partial Public Class MainForm
             Log(String.Format("【状態】ログイン…入力欄未発見"))
             Return
         End If
-        For Each element As HtmlElement In WebBrowser.Document.GetElementById("Main").All
+        For Each element As HtmlElement In AllInElement("Main")
             ' Clicks only when the btn-login DIV holds exactly one anchor. anchors is typed as
             ' Object, so count and the index are resolved at run time.
             If element.TagName = "DIV" And element.GetAttribute("ClassName") = "btn-login" Then
@@ -147,7 +149,7 @@ Partial Public Class MainForm
     'TOP-詳細選択
     Delegate Sub dlgPageSelectDetail()
     Private Sub PageSelectDetail()
-        For Each element As HtmlElement In WebBrowser.Document.GetElementById("MeisaiDetail").All
+        For Each element As HtmlElement In AllInElement("MeisaiDetail")
             If element.TagName = "A" Then
                 element.InvokeMember("click")
                 Log(String.Format("【状態】詳細選択…リンクをクリック"))
@@ -160,7 +162,7 @@ Partial Public Class MainForm
     'TOP-カード選択
     Delegate Sub dlgPageSelectCard()
     Private Sub PageSelectCard()
-        For Each element As HtmlElement In WebBrowser.Document.GetElementById("center").All
+        For Each element As HtmlElement In AllInElement("center")
             If element.TagName = "A" Then
                 element.InvokeMember("Click")
                 Log(String.Format("【状態】カード選択…リンクをクリック"))
@@ -179,7 +181,7 @@ Partial Public Class MainForm
     ''' </summary>
     Private Sub PageSelectInvoice()
         Dim intState As Integer = 0
-        For Each element As HtmlElement In WebBrowser.Document.GetElementById("wrap").All
+        For Each element As HtmlElement In AllInElement("wrap")
 
             Select Case intState
                 Case 0
@@ -200,8 +202,8 @@ Partial Public Class MainForm
                     End If
                 Case 4
                     If element.TagName = "SPAN" Then
-                        ' Used in the output file name. If this SPAN is never reached, the value
-                        ' from before is kept.
+                        ' Used in the output file name. If this SPAN is never reached, the name has
+                        ' no suffix.
                         strFileNamePostfix = element.InnerText
                         intState = 5
                     End If
@@ -235,7 +237,7 @@ Partial Public Class MainForm
     ''' </summary>
     Private Sub PageGetOnePage()
         Dim intState As Integer = 0
-        For Each element As HtmlElement In WebBrowser.Document.GetElementById("wrap").All
+        For Each element As HtmlElement In AllInElement("wrap")
             Select Case intState
                 Case 0
                     If element.TagName = "DIV" And element.GetAttribute("ClassName") = "meisaiTableDetailWrap" Then
@@ -366,7 +368,7 @@ Partial Public Class MainForm
         ' "center".
         blnFinalPage = True
         '次のページへボタンがある場合は次へ
-        For Each element As HtmlElement In WebBrowser.Document.GetElementById("center").All
+        For Each element As HtmlElement In AllInElement("center")
             If element.TagName = "A" And element.InnerText = "次ページへ" Then
                 blnFinalPage = False
                 element.InvokeMember("Click")
@@ -387,11 +389,12 @@ Partial Public Class MainForm
         Try
             ' The file is saved as strSaveDirectory, then "\TS3請求書_", then the sanitised suffix
             ' and ".csv". Any existing file is overwritten and the text is encoded as Shift-JIS.
-            ' Only IOException is handled here; other exceptions propagate.
+            ' IOException and UnauthorizedAccessException are handled here; other exceptions
+            ' propagate.
             objStreamWriter = New StreamWriter(strSaveDirectory + "\" + "TS3請求書_" + ToFileNamePart(strFileNamePostfix) + ".csv", False,
                 Encoding.GetEncoding("shift_jis"))
 
-        Catch ex As IOException
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
             MsgBox("指定された場所にファイルを作成できません。" + vbCrLf +
                    "中断します。", MsgBoxStyle.OkOnly, "請求書ダウンローダ")
             Return
@@ -433,11 +436,20 @@ Partial Public Class MainForm
         Next
         Return strValue
     End Function
+    ''' <summary>
+    ''' The descendants of the element with this id. A page without it, such as the login page
+    ''' shown again after a wrong password, gives none, so the step logs that it found nothing.
+    ''' </summary>
+    Private Function AllInElement(ByVal strId As String) As Collections.IEnumerable
+        Dim elmContainer As HtmlElement = WebBrowser.Document.GetElementById(strId)
+        If elmContainer Is Nothing Then Return New HtmlElement() {}
+        Return elmContainer.All
+    End Function
     'TS3-ログアウト
     Delegate Sub dlgPageLogout()
     Private Sub PageLogout()
         ' The logout link is matched by its text inside "global_header".
-        For Each element As HtmlElement In WebBrowser.Document.GetElementById("global_header").All
+        For Each element As HtmlElement In AllInElement("global_header")
             If element.TagName = "A" And element.InnerText = "ログアウト" Then
                 element.InvokeMember("Click")
                 Log(String.Format("【状態】ログアウト…リンクをクリック"))

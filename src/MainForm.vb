@@ -1,4 +1,6 @@
 Imports Microsoft.Win32
+Imports System.Security.Cryptography
+Imports System.Text
 Imports System.Threading
 Public Class MainForm
 
@@ -43,10 +45,11 @@ Public Class MainForm
         ' run only sets blnAbort, and the worker notices that after its current step.
         If btnStartStop.Text = "開始" Then
             btnStartStop.Text = "中断"
-            ' The state and the abort flag are reset before the worker starts, so each run begins
-            ' at the top page.
+            ' The state, the abort flag and the invoice label are reset before the worker starts, so
+            ' each run begins at the top page.
             intPageState = cintPageIdle
             blnAbort = False
+            strFileNamePostfix = Nothing
             'TS3
             Select Case tabSiteInformation.SelectedTab.Text
                 Case "TS3"
@@ -55,14 +58,14 @@ Public Class MainForm
                     strSaveDirectory = txtTS3SaveDirectory.Text
                     StartTS3()
                 Case "その2"
-                    strUsername = txtTS3UserName.Text
-                    strPassword = txtTS3Password.Text
-                    strSaveDirectory = txtTS3SaveDirectory.Text
+                    strUsername = txtNo2Username.Text
+                    strPassword = txtNo2Password.Text
+                    strSaveDirectory = txtNo2SaveDirectory.Text
                     StartTS3()
                 Case "その3"
-                    strUsername = txtTS3UserName.Text
-                    strPassword = txtTS3Password.Text
-                    strSaveDirectory = txtTS3SaveDirectory.Text
+                    strUsername = txtNo3Username.Text
+                    strPassword = txtNo3Password.Text
+                    strSaveDirectory = txtNo3SaveDirectory.Text
                     StartTS3()
                 Case Else
             End Select
@@ -76,7 +79,7 @@ Public Class MainForm
     End Sub
 
     'コールバック用のハンドラ
-    Private Sub DocLoadedHandler()
+    Private Sub DocLoadedHandler(ByVal sender As Object, ByVal e As WebBrowserDocumentCompletedEventArgs)
         blnDocumentCompleted = True
     End Sub
 
@@ -91,15 +94,16 @@ Public Class MainForm
                 "Software\Downloader")
 
         txtTS3UserName.Text = reg.GetValue("UserNameTS3", "")
-        txtTS3Password.Text = reg.GetValue("PasswordTS3", "")
+        txtTS3Password.Text = UnprotectPassword(reg.GetValue("PasswordTS3", ""))
         txtTS3SaveDirectory.Text = reg.GetValue("SaveDirectoryTS3", "C:\")
         txtNo2Username.Text = reg.GetValue("UserNameNo2", "")
-        txtNo2Password.Text = reg.GetValue("PasswordNo2", "")
+        txtNo2Password.Text = UnprotectPassword(reg.GetValue("PasswordNo2", ""))
         txtNo2SaveDirectory.Text = reg.GetValue("SaveDirectoryNo2", "C:\")
         txtNo3Username.Text = reg.GetValue("UserNameNo3", "")
-        txtNo3Password.Text = reg.GetValue("PasswordNo3", "")
+        txtNo3Password.Text = UnprotectPassword(reg.GetValue("PasswordNo3", ""))
         txtNo3SaveDirectory.Text = reg.GetValue("SaveDirectoryNo3", "C:\")
         strLoginURL = reg.GetValue("LoginURLTS3", "https://my.ts3card.com/webapp/ToTP01020101Action.do?command=doInit&UNIQUEID=80691")
+        reg.Close()
 
     End Sub
 
@@ -114,15 +118,28 @@ Public Class MainForm
         reg = Registry.CurrentUser.CreateSubKey(
             "Software\Downloader")
         reg.SetValue("UserNameTS3", txtTS3UserName.Text)
-        reg.SetValue("PasswordTS3", txtTS3Password.Text)
+        reg.SetValue("PasswordTS3", ProtectPassword(txtTS3Password.Text))
         reg.SetValue("SaveDirectoryTS3", txtTS3SaveDirectory.Text)
         reg.SetValue("UserNameNo2", txtNo2Username.Text)
-        reg.SetValue("PasswordNo2", txtNo2Password.Text)
+        reg.SetValue("PasswordNo2", ProtectPassword(txtNo2Password.Text))
         reg.SetValue("SaveDirectoryNo2", txtNo2SaveDirectory.Text)
         reg.SetValue("UserNameNo3", txtNo3Username.Text)
-        reg.SetValue("PasswordNo3", txtNo3Password.Text)
+        reg.SetValue("PasswordNo3", ProtectPassword(txtNo3Password.Text))
         reg.SetValue("SaveDirectoryNo3", txtNo3SaveDirectory.Text)
+        reg.Close()
     End Sub
+
+    ''' <summary>
+    ''' Passwords are kept in the registry encrypted for the current Windows user. A password saved
+    ''' as plain text by an earlier version is read as it is, and encrypted at the next close.
+    ''' </summary>
+    Private Shared Function ProtectPassword(ByVal strPassword As String) As Byte()
+        Return ProtectedData.Protect(Encoding.UTF8.GetBytes(strPassword), Nothing, DataProtectionScope.CurrentUser)
+    End Function
+    Private Shared Function UnprotectPassword(ByVal objStored As Object) As String
+        If TypeOf objStored IsNot Byte() Then Return objStored
+        Return Encoding.UTF8.GetString(ProtectedData.Unprotect(objStored, Nothing, DataProtectionScope.CurrentUser))
+    End Function
 
     'Webページを開く
     Delegate Sub dlgNavigate(ByVal strOutput As String)
@@ -147,6 +164,7 @@ Public Class MainForm
             blnDocumentCompleted = False
             Application.DoEvents()
         End While
+        RemoveHandler WebBrowser.DocumentCompleted, AddressOf DocLoadedHandler
     End Sub
     'ログ出力用
     Delegate Sub dlgLog(ByVal strOutput As String)
@@ -154,8 +172,8 @@ Public Class MainForm
     ''' The newest entry goes at the top of txtLog.
     ''' </summary>
     Private Sub Log(ByVal strOutput As String)
-        Console.Write(Date.Now.ToString("yyyy/MM/dd hh:mm:ss") + strOutput + vbCrLf)
-        txtLog.Text = String.Format(Date.Now.ToString("yyyy/MM/dd hh:mm:ss ") + strOutput + vbCrLf) _
+        Console.Write(Date.Now.ToString("yyyy/MM/dd HH:mm:ss") + strOutput + vbCrLf)
+        txtLog.Text = Date.Now.ToString("yyyy/MM/dd HH:mm:ss ") + strOutput + vbCrLf _
             + txtLog.Text
     End Sub
     Delegate Sub dlgReadFinish()
