@@ -145,7 +145,7 @@ Public Class MainFormTests
         Dim frmMain As New MainForm()
         frmMain.Show()
         frmMain.tabSiteInformation.SelectedIndex = intTab
-        frmMain.txtTS3SaveDirectory.Text = strFolder
+        Fields(frmMain)(intTab * 3 + 2).Text = strFolder
         frmMain.btnStartStop.PerformClick()
         frmMain.btnStartStop.PerformClick()
         PumpUntil(Function() frmMain.txtLog.Text.Contains("【状態】ダウンロードを中断"))
