@@ -35,7 +35,7 @@ Partial Public Class MainForm
                 Case cintPageLogin
                     Me.Invoke(New dlgLog(AddressOf Log),
                           String.Format("【状態】ログイン"))
-                    Me.Invoke(New dlgPageLogin(AddressOf LegsLogin))
+                    Me.Invoke(New dlgPageLogin(AddressOf PageLogin))
                     intPageState = cintPageSelectDetail
                 Case cintPageSelectDetail
                     Me.Invoke(New dlgLog(AddressOf Log),
@@ -108,7 +108,7 @@ Partial Public Class MainForm
     'ログイン
     Delegate Sub dlgPageLogin()
     'なんか怒られたので直接ログインする
-    Private Sub LegsLogin()
+    Private Sub PageLogin()
         Dim blnLoginIDFound As Boolean = False
         ' The login fields are found by NAME inside "ph1" and "ph2". If either is missing, the
         ' login stops with a log entry and the state machine still moves on.
