@@ -40,7 +40,7 @@ Public Class MainForm
     Dim intContentIndex As Integer
     Dim strFileNamePostfix As String
     '終了か開始か
-    Private Sub btnButton1_Click(sender As Object, e As EventArgs) Handles btnStartStop.Click
+    Private Sub btnStartStop_Click(sender As Object, e As EventArgs) Handles btnStartStop.Click
         ' The button caption doubles as the run flag, with "開始" meaning idle. Pressing it during a
         ' run only sets blnAbort, and the worker notices that after its current step.
         If btnStartStop.Text = "開始" Then
@@ -84,9 +84,9 @@ Public Class MainForm
     End Sub
 
     'フォームの読み込み時に値を復元する
-    Private Sub Form1_Load(ByVal sender As Object, _
-                           ByVal e As System.EventArgs) _
-                           Handles MyBase.Load
+    Private Sub MainForm_Load(ByVal sender As Object, _
+                              ByVal e As System.EventArgs) _
+                              Handles MyBase.Load
         Dim reg As RegistryKey
         ' CreateSubKey opens the key, or creates it if it is absent. On a first launch the login
         ' fields are therefore empty and the save folder is "C:\".
@@ -108,9 +108,9 @@ Public Class MainForm
     End Sub
 
     'フォームが閉じる時に値を保存する
-    Private Sub Form1_Closing(ByVal sender As Object, _
-                              ByVal e As System.EventArgs) _
-                              Handles MyBase.Closed
+    Private Sub MainForm_Closed(ByVal sender As Object, _
+                                ByVal e As System.EventArgs) _
+                                Handles MyBase.Closed
         ' Tells a running worker to stop after its current step.
         blnAbort = True
         'レジストリを書き込む
