@@ -142,7 +142,7 @@ Public Class MainForm
     End Function
 
     'Webページを開く
-    Delegate Sub dlgNavigate(ByVal strOutput As String)
+    Delegate Sub dlgNavigate(ByVal strURL As String)
     Private Sub Navigate(ByVal strURL As String)
         WebBrowser.Navigate(strURL)
     End Sub
