@@ -24,37 +24,37 @@ Partial Public Class MainForm
             Select Case intPageState
                 Case cintPageIdle
                     Me.Invoke(New dlgLog(AddressOf Log),
-                          String.Format("【状態】初期状態"))
+                          "【状態】初期状態")
 
                     intPageState = cintPageMoveToTopPage
                 Case cintPageMoveToTopPage
                     Me.Invoke(New dlgLog(AddressOf Log),
-                          String.Format("【状態】トップページへ遷移"))
+                          "【状態】トップページへ遷移")
                     Me.Invoke(New dlgPageOpenTopPage(AddressOf PageOpenTopPage))
                     intPageState = cintPageLogin
                 Case cintPageLogin
                     Me.Invoke(New dlgLog(AddressOf Log),
-                          String.Format("【状態】ログイン"))
+                          "【状態】ログイン")
                     Me.Invoke(New dlgPageLogin(AddressOf PageLogin))
                     intPageState = cintPageSelectDetail
                 Case cintPageSelectDetail
                     Me.Invoke(New dlgLog(AddressOf Log),
-                          String.Format("【状態】詳細選択"))
+                          "【状態】詳細選択")
                     Me.Invoke(New dlgPageSelectDetail(AddressOf PageSelectDetail))
                     intPageState = cintPageSelectCard
                 Case cintPageSelectCard
                     Me.Invoke(New dlgLog(AddressOf Log),
-                          String.Format("【状態】カード選択"))
+                          "【状態】カード選択")
                     Me.Invoke(New dlgPageSelectCard(AddressOf PageSelectCard))
                     intPageState = cintPageSelectInvoice
                 Case cintPageSelectInvoice
                     Me.Invoke(New dlgLog(AddressOf Log),
-                          String.Format("【状態】請求書選択"))
+                          "【状態】請求書選択")
                     Me.Invoke(New dlgPageSelectInvoice(AddressOf PageSelectInvoice))
                     intPageState = cintPageLoginComplete
                 Case cintPageLoginComplete
                     Me.Invoke(New dlgLog(AddressOf Log),
-                                      String.Format("【状態】ログイン完了"))
+                                      "【状態】ログイン完了")
                     Thread.Sleep(1000)
                     blnFinalPage = False
                     ' Rows are stored from index 0 for every run, and the rows of an earlier run
@@ -67,7 +67,7 @@ Partial Public Class MainForm
                 ' next pass reads the new page; otherwise the next pass goes to logout.
                 Case cintPageGetOnePage
                     Me.Invoke(New dlgLog(AddressOf Log),
-                                      String.Format("【状態】ページ取得"))
+                                      "【状態】ページ取得")
                     'ページがありそうならここに戻って続きをダウンロード
                     If blnFinalPage = True Then
                         intPageState = cintPageLogout
@@ -76,17 +76,17 @@ Partial Public Class MainForm
                     End If
                 Case cintPageLogout
                     Me.Invoke(New dlgLog(AddressOf Log),
-                          String.Format("【状態】ログアウト"))
+                          "【状態】ログアウト")
                     Me.Invoke(New dlgPageLogout(AddressOf PageLogout))
                     intPageState = cintPageOutputFile
                 Case cintPageOutputFile
                     Me.Invoke(New dlgLog(AddressOf Log),
-                          String.Format("【状態】ファイル出力"))
+                          "【状態】ファイル出力")
                     Me.Invoke(New dlgPageOutputFile(AddressOf PageOutputFile))
                     intPageState = cintPageFinish
                 Case cintPageFinish
                     Me.Invoke(New dlgLog(AddressOf Log),
-                           String.Format("【状態】終了"))
+                           "【状態】終了")
                     Me.Invoke(New dlgReadFinish(AddressOf ReadFinish))
                     Return
             End Select
@@ -94,7 +94,7 @@ Partial Public Class MainForm
         ' Cleared so a later run is not stopped at once.
         blnAbort = False
         Me.Invoke(New dlgLog(AddressOf Log),
-              String.Format("【状態】ダウンロードを中断"))
+              "【状態】ダウンロードを中断")
         Me.Invoke(New dlgReadFinish(AddressOf ReadFinish))
 
     End Sub
@@ -126,7 +126,7 @@ Partial Public Class MainForm
             End If
         Next
         If blnLoginIDFound = False Or blnPasswordIDFound = False Then
-            Log(String.Format("【状態】ログイン…入力欄未発見"))
+            Log("【状態】ログイン…入力欄未発見")
             Return
         End If
         For Each element As HtmlElement In AllInElement("Main")
@@ -136,14 +136,14 @@ Partial Public Class MainForm
                 Dim anchors As Object = element.GetElementsByTagName("a")
                 If anchors.count = 1 Then
                     anchors(0).InvokeMember("Click")
-                    Log(String.Format("【状態】ログイン…リンクをクリック"))
+                    Log("【状態】ログイン…リンクをクリック")
                     WaitNavigation()
                     Return
                 End If
             End If
 
         Next
-        Log(String.Format("【状態】ログイン…リンク未発見"))
+        Log("【状態】ログイン…リンク未発見")
 
     End Sub
     'TOP-詳細選択
@@ -152,12 +152,12 @@ Partial Public Class MainForm
         For Each element As HtmlElement In AllInElement("MeisaiDetail")
             If element.TagName = "A" Then
                 element.InvokeMember("click")
-                Log(String.Format("【状態】詳細選択…リンクをクリック"))
+                Log("【状態】詳細選択…リンクをクリック")
                 WaitNavigation()
                 Return
             End If
         Next
-        Log(String.Format("【状態】詳細選択…リンク未発見"))
+        Log("【状態】詳細選択…リンク未発見")
     End Sub
     'TOP-カード選択
     Delegate Sub dlgPageSelectCard()
@@ -165,12 +165,12 @@ Partial Public Class MainForm
         For Each element As HtmlElement In AllInElement("center")
             If element.TagName = "A" Then
                 element.InvokeMember("Click")
-                Log(String.Format("【状態】カード選択…リンクをクリック"))
+                Log("【状態】カード選択…リンクをクリック")
                 WaitNavigation()
                 Return
             End If
         Next
-        Log(String.Format("【状態】カード選択…リンク未発見"))
+        Log("【状態】カード選択…リンク未発見")
     End Sub
     'TOP-請求書選択
     Delegate Sub dlgPageSelectInvoice()
@@ -218,13 +218,13 @@ Partial Public Class MainForm
                 Case 7
                     If element.TagName = "A" Then
                         element.InvokeMember("Click")
-                        Log(String.Format("【状態】請求書選択…リンクをクリック"))
+                        Log("【状態】請求書選択…リンクをクリック")
                         WaitNavigation()
                         Return
                     End If
             End Select
         Next
-        Log(String.Format("【状態】請求書選択…リンク未発見"))
+        Log("【状態】請求書選択…リンク未発見")
     End Sub
     'TOP-明細取得-1ページ
     Delegate Sub dlgPageGetOnePage()
@@ -372,12 +372,12 @@ Partial Public Class MainForm
             If element.TagName = "A" And element.InnerText = "次ページへ" Then
                 blnFinalPage = False
                 element.InvokeMember("Click")
-                Log(String.Format("【状態】ページ読み込み…次のページへ"))
+                Log("【状態】ページ読み込み…次のページへ")
                 WaitNavigation()
                 Return
             End If
         Next
-        Log(String.Format("【状態】ページ読み込み…終了"))
+        Log("【状態】ページ読み込み…終了")
     End Sub
 
 
@@ -452,12 +452,12 @@ Partial Public Class MainForm
         For Each element As HtmlElement In AllInElement("global_header")
             If element.TagName = "A" And element.InnerText = "ログアウト" Then
                 element.InvokeMember("Click")
-                Log(String.Format("【状態】ログアウト…リンクをクリック"))
+                Log("【状態】ログアウト…リンクをクリック")
                 WaitNavigation()
                 Return
             End If
         Next
-        Log(String.Format("【状態】ログアウト リンク未発見"))
+        Log("【状態】ログアウト リンク未発見")
     End Sub
 
 End Class
