@@ -4,7 +4,8 @@ Imports System.Text
 Imports Microsoft.Win32
 
 ''' <summary>
-''' The jobs, each through MainForm with the engine stand-in (MONO_BROWSER_ENGINE=webkit) and the
+''' Saving and restoring the settings, downloading, a wrong password, stopping and an unwritable
+''' save folder, each through MainForm with the engine stand-in (MONO_BROWSER_ENGINE=webkit) and the
 ''' card-site stand-in started here on a free port of 127.0.0.1. They write HKCU\Software\Downloader.
 ''' </summary>
 Public Class MainFormTests
